@@ -60,11 +60,16 @@ Public Class Form1Test
         Return Chiusi
     End Function
 
-    ' The two companies of examples/CassaEdile, imported and passed through Button1.
-    Private Sub Registra()
+    ' The two companies of examples/CassaEdile, imported with Button4.
+    Private Sub Importa()
         File.Copy("Cassaedile.xml", Locale & "Cassaedile.xml")
         File.Copy("CassaedileSchema.xml", Locale & "CassaedileSchema.xml")
         Form.Button4.PerformClick()
+    End Sub
+
+    ' The same, then passed through Button1.
+    Private Sub Registra()
+        Importa()
         Premi(Form.Button1)
     End Sub
 
@@ -100,9 +105,7 @@ Public Class Form1Test
 
     <Fact>
     Public Sub Button4SostituisceLImportazionePrecedente()
-        File.Copy("CassaedileSchema.xml", Locale & "CassaedileSchema.xml")
-        File.Copy("Cassaedile.xml", Locale & "Cassaedile.xml")
-        Form.Button4.PerformClick()
+        Importa()
         Assert.Equal({"1001", "1002"}, Valori("select imc_codiceditta from ce_import_filtro order by 1"))
         Assert.Equal({"EDILIZIA ROSSI S.R.L.", "COSTRUZIONI VERDI SNC"}, Valori("select imc_ragionesociale from ce_import_filtro order by imc_codiceditta"))
 
@@ -135,9 +138,7 @@ Public Class Form1Test
 
     <Fact>
     Public Sub Button1SegnaEQuandoLInserimentoFallisce()
-        File.Copy("Cassaedile.xml", Locale & "Cassaedile.xml")
-        File.Copy("CassaedileSchema.xml", Locale & "CassaedileSchema.xml")
-        Form.Button4.PerformClick()
+        Importa()
         Valori("update ce_import_filtro set imc_operai=:p0 where imc_codiceditta=:p1", "molti", "1002")
         Assert.Equal(1, Premi(Form.Button1))
         Assert.Equal({"A", "E"}, Valori("select imc_impresa_accettata from ce_import_filtro order by imc_codiceditta"))
