@@ -64,6 +64,9 @@ Partial Public Class Form1
             dbadapter32.Fill(filtro)
         Catch ex As Exception
             strmsgErrore = strmsgErrore & ex.Message() & "<br>" & ex.StackTrace()
+            MsgBox(strmsgErrore)
+            dbconnection.Close()
+            Exit Sub
         End Try
         'Verifica esistenza Azienda in Anagrafica EDIL1
         Dim i As Integer = 0
@@ -125,7 +128,7 @@ Partial Public Class Form1
                         End If
 
                         'flg_IMC_SEDELEGALE_INDIRIZZO
-                        If UCase(PulisciCampo(filtro.Tables(0).Rows(i).Item("IMC_SEDELEGALE_INDIRIZZO"))) = UCase(Trim(PulisciCampo(ImpCassaEdile.Tables(0).Rows(0).Item("ani_indirizzo_s_legale")))) Then
+                        If UCase(Trim(PulisciCampo(filtro.Tables(0).Rows(i).Item("IMC_SEDELEGALE_INDIRIZZO")))) = UCase(Trim(PulisciCampo(ImpCassaEdile.Tables(0).Rows(0).Item("ani_indirizzo_s_legale")))) Then
                             Sql = Sql & "imc_flg_sedelegale_indirizzo='N', "
                         Else
                             flgcalcola = True
@@ -133,7 +136,7 @@ Partial Public Class Form1
                         End If
 
                         'flg_IMC_SEDELEGALE_CITTA
-                        If UCase(PulisciCampo(filtro.Tables(0).Rows(i).Item("IMC_SEDELEGALE_CITTA"))) = UCase(Trim(PulisciCampo(ImpCassaEdile.Tables(0).Rows(0).Item("ani_citta_s_legale")))) Then
+                        If UCase(Trim(PulisciCampo(filtro.Tables(0).Rows(i).Item("IMC_SEDELEGALE_CITTA")))) = UCase(Trim(PulisciCampo(ImpCassaEdile.Tables(0).Rows(0).Item("ani_citta_s_legale")))) Then
                             Sql = Sql & "imc_flg_sedelegale_citta='N', "
                         Else
                             flgcalcola = True
@@ -141,7 +144,7 @@ Partial Public Class Form1
                         End If
 
                         'flg_IMC_SEDELEGALE_PROV
-                        If UCase(PulisciCampo(filtro.Tables(0).Rows(i).Item("IMC_SEDELEGALE_PROV"))) = UCase(Trim(PulisciCampo(ImpCassaEdile.Tables(0).Rows(0).Item("ani_prov_s_legale")))) Then
+                        If UCase(Trim(PulisciCampo(filtro.Tables(0).Rows(i).Item("IMC_SEDELEGALE_PROV")))) = UCase(Trim(PulisciCampo(ImpCassaEdile.Tables(0).Rows(0).Item("ani_prov_s_legale")))) Then
                             Sql = Sql & "imc_flg_sedelegale_prov='N', "
                         Else
                             flgcalcola = True
@@ -149,7 +152,7 @@ Partial Public Class Form1
                         End If
 
                         'flg_IMC_SEDELEGALE_CAP
-                        If UCase(PulisciCampo(filtro.Tables(0).Rows(i).Item("IMC_SEDELEGALE_CAP"))) = UCase(Trim(PulisciCampo(ImpCassaEdile.Tables(0).Rows(0).Item("ani_cap_s_legale")))) Then
+                        If UCase(Trim(PulisciCampo(filtro.Tables(0).Rows(i).Item("IMC_SEDELEGALE_CAP")))) = UCase(Trim(PulisciCampo(ImpCassaEdile.Tables(0).Rows(0).Item("ani_cap_s_legale")))) Then
                             Sql = Sql & "imc_flg_sedelegale_cap='N', "
                         Else
                             flgcalcola = True
@@ -157,7 +160,7 @@ Partial Public Class Form1
                         End If
 
                         'flg_IMC_SEDELEGALE_TEL
-                        If UCase(PulisciCampo(filtro.Tables(0).Rows(i).Item("IMC_SEDELEGALE_TEL"))) = UCase(Trim(PulisciCampo(ImpCassaEdile.Tables(0).Rows(0).Item("S_Legale_Tel")))) Then
+                        If UCase(Trim(PulisciCampo(filtro.Tables(0).Rows(i).Item("IMC_SEDELEGALE_TEL")))) = UCase(Trim(PulisciCampo(ImpCassaEdile.Tables(0).Rows(0).Item("S_Legale_Tel")))) Then
                             Sql = Sql & "imc_flg_sedelegale_tel='N', "
                         Else
                             flgcalcola = True
@@ -165,7 +168,7 @@ Partial Public Class Form1
                         End If
 
                         'flg_IMC_SEDELEGALE_FAX
-                        If UCase(PulisciCampo(filtro.Tables(0).Rows(i).Item("IMC_SEDELEGALE_FAX"))) = UCase(Trim(PulisciCampo(ImpCassaEdile.Tables(0).Rows(0).Item("S_Legale_fax")))) Then
+                        If UCase(Trim(PulisciCampo(filtro.Tables(0).Rows(i).Item("IMC_SEDELEGALE_FAX")))) = UCase(Trim(PulisciCampo(ImpCassaEdile.Tables(0).Rows(0).Item("S_Legale_fax")))) Then
                             Sql = Sql & "imc_flg_sedelegale_fax='N', "
                         Else
                             flgcalcola = True
@@ -173,7 +176,7 @@ Partial Public Class Form1
                         End If
 
                         'flg_IMC_SEDELEGALE_EMAIL
-                        If UCase(PulisciCampo(filtro.Tables(0).Rows(i).Item("IMC_SEDELEGALE_EMAIL"))) = UCase(Trim(PulisciCampo(ImpCassaEdile.Tables(0).Rows(0).Item("S_Legale_email")))) Then
+                        If UCase(Trim(PulisciCampo(filtro.Tables(0).Rows(i).Item("IMC_SEDELEGALE_EMAIL")))) = UCase(Trim(PulisciCampo(ImpCassaEdile.Tables(0).Rows(0).Item("S_Legale_email")))) Then
                             Sql = Sql & "imc_flg_sedelegale_Email='N', "
                         Else
                             flgcalcola = True
@@ -181,7 +184,7 @@ Partial Public Class Form1
                         End If
 
                         'flg_IMC_SEDEAMM_INDIRIZZO
-                        If UCase(PulisciCampo(filtro.Tables(0).Rows(i).Item("IMC_SEDEAMM_INDIRIZZO"))) = UCase(Trim(PulisciCampo(ImpCassaEdile.Tables(0).Rows(0).Item("ani_indirizzo_s_operativa")))) Then
+                        If UCase(Trim(PulisciCampo(filtro.Tables(0).Rows(i).Item("IMC_SEDEAMM_INDIRIZZO")))) = UCase(Trim(PulisciCampo(ImpCassaEdile.Tables(0).Rows(0).Item("ani_indirizzo_s_operativa")))) Then
                             Sql = Sql & "imc_flg_sedeamm_indirizzo='N', "
                         Else
                             flgcalcola = True
@@ -189,7 +192,7 @@ Partial Public Class Form1
                         End If
 
                         'flg_IMC_SEDEAMM_CITTA
-                        If UCase(PulisciCampo(filtro.Tables(0).Rows(i).Item("IMC_SEDEAMM_CITTA"))) = UCase(Trim(PulisciCampo(ImpCassaEdile.Tables(0).Rows(0).Item("ani_citta_s_operativa")))) Then
+                        If UCase(Trim(PulisciCampo(filtro.Tables(0).Rows(i).Item("IMC_SEDEAMM_CITTA")))) = UCase(Trim(PulisciCampo(ImpCassaEdile.Tables(0).Rows(0).Item("ani_citta_s_operativa")))) Then
                             Sql = Sql & "imc_flg_sedeamm_citta='N', "
                         Else
                             flgcalcola = True
@@ -197,7 +200,7 @@ Partial Public Class Form1
                         End If
 
                         'flg_IMC_SEDEAMM_PROV
-                        If UCase(PulisciCampo(filtro.Tables(0).Rows(i).Item("IMC_SEDEAMM_PROV"))) = UCase(Trim(PulisciCampo(ImpCassaEdile.Tables(0).Rows(0).Item("ani_prov_s_operativa")))) Then
+                        If UCase(Trim(PulisciCampo(filtro.Tables(0).Rows(i).Item("IMC_SEDEAMM_PROV")))) = UCase(Trim(PulisciCampo(ImpCassaEdile.Tables(0).Rows(0).Item("ani_prov_s_operativa")))) Then
                             Sql = Sql & "imc_flg_sedeamm_prov='N', "
                         Else
                             flgcalcola = True
@@ -205,7 +208,7 @@ Partial Public Class Form1
                         End If
 
                         'flg_IMC_SEDEAMM_CAP
-                        If UCase(PulisciCampo(filtro.Tables(0).Rows(i).Item("IMC_SEDEAMM_CAP"))) = UCase(Trim(PulisciCampo(ImpCassaEdile.Tables(0).Rows(0).Item("ani_cap_s_operativa")))) Then
+                        If UCase(Trim(PulisciCampo(filtro.Tables(0).Rows(i).Item("IMC_SEDEAMM_CAP")))) = UCase(Trim(PulisciCampo(ImpCassaEdile.Tables(0).Rows(0).Item("ani_cap_s_operativa")))) Then
                             Sql = Sql & "imc_flg_sedeamm_cap='N', "
                         Else
                             flgcalcola = True
@@ -213,7 +216,7 @@ Partial Public Class Form1
                         End If
 
                         'flg_IMC_SEDEAMM_TEL
-                        If UCase(PulisciCampo(filtro.Tables(0).Rows(i).Item("IMC_SEDEAMM_TEL"))) = UCase(Trim(PulisciCampo(ImpCassaEdile.Tables(0).Rows(0).Item("S_operativa_Tel")))) Then
+                        If UCase(Trim(PulisciCampo(filtro.Tables(0).Rows(i).Item("IMC_SEDEAMM_TEL")))) = UCase(Trim(PulisciCampo(ImpCassaEdile.Tables(0).Rows(0).Item("S_operativa_Tel")))) Then
                             Sql = Sql & "imc_flg_sedeAmm_Tel='N', "
                         Else
                             flgcalcola = True
@@ -221,7 +224,7 @@ Partial Public Class Form1
                         End If
 
                         'flg_IMC_SEDEAMM_FAX
-                        If UCase(PulisciCampo(filtro.Tables(0).Rows(i).Item("IMC_SEDEAMM_FAX"))) = UCase(Trim(PulisciCampo(ImpCassaEdile.Tables(0).Rows(0).Item("S_operativa_fax")))) Then
+                        If UCase(Trim(PulisciCampo(filtro.Tables(0).Rows(i).Item("IMC_SEDEAMM_FAX")))) = UCase(Trim(PulisciCampo(ImpCassaEdile.Tables(0).Rows(0).Item("S_operativa_fax")))) Then
                             Sql = Sql & "imc_flg_sedeAmm_fax='N', "
                         Else
                             flgcalcola = True
@@ -229,7 +232,7 @@ Partial Public Class Form1
                         End If
 
                         'flg_IMC_SEDEAMM_EMAIL
-                        If UCase(PulisciCampo(filtro.Tables(0).Rows(i).Item("IMC_SEDEAMM_EMAIL"))) = UCase(Trim(PulisciCampo(ImpCassaEdile.Tables(0).Rows(0).Item("S_operativa_email")))) Then
+                        If UCase(Trim(PulisciCampo(filtro.Tables(0).Rows(i).Item("IMC_SEDEAMM_EMAIL")))) = UCase(Trim(PulisciCampo(ImpCassaEdile.Tables(0).Rows(0).Item("S_operativa_email")))) Then
                             Sql = Sql & "imc_flg_sedeAmm_email='N', "
                         Else
                             flgcalcola = True
@@ -237,7 +240,7 @@ Partial Public Class Form1
                         End If
 
                         'flg_inail
-                        If UCase(PulisciCampo(filtro.Tables(0).Rows(i).Item("imc_inail"))) = UCase(Trim(PulisciCampo(ImpCassaEdile.Tables(0).Rows(0).Item("ce_inail")))) Then
+                        If UCase(Trim(PulisciCampo(filtro.Tables(0).Rows(i).Item("imc_inail")))) = UCase(Trim(PulisciCampo(ImpCassaEdile.Tables(0).Rows(0).Item("ce_inail")))) Then
                             Sql = Sql & "imc_flg_inail='N', "
                         Else
                             flgcalcola = True
@@ -246,7 +249,7 @@ Partial Public Class Form1
                         End If
 
                         'flg_inps
-                        If UCase(PulisciCampo(filtro.Tables(0).Rows(i).Item("imc_inps"))) = UCase(Trim(PulisciCampo(ImpCassaEdile.Tables(0).Rows(0).Item("ce_inps")))) Then
+                        If UCase(Trim(PulisciCampo(filtro.Tables(0).Rows(i).Item("imc_inps")))) = UCase(Trim(PulisciCampo(ImpCassaEdile.Tables(0).Rows(0).Item("ce_inps")))) Then
                             Sql = Sql & "imc_flg_inps='N', "
                         Else
                             flgcalcola = True
@@ -254,7 +257,7 @@ Partial Public Class Form1
                         End If
 
                         'flg_dataiscrizione_ce
-                        If UCase(PulisciCampo(filtro.Tables(0).Rows(i).Item("imc_dataiscrizione_ce"))) = UCase(Trim(PulisciCampo(ImpCassaEdile.Tables(0).Rows(0).Item("ce_data_iscrizione")))) Then
+                        If UCase(Trim(PulisciCampo(filtro.Tables(0).Rows(i).Item("imc_dataiscrizione_ce")))) = UCase(Trim(PulisciCampo(ImpCassaEdile.Tables(0).Rows(0).Item("ce_data_iscrizione")))) Then
                             Sql = Sql & "imc_flg_dataiscrizione_ce='N', "
                         Else
                             flgcalcola = True
@@ -262,7 +265,7 @@ Partial Public Class Form1
                         End If
 
                         'flg_datasospensione_ce
-                        If UCase(PulisciCampo(filtro.Tables(0).Rows(i).Item("imc_datasospensione_ce"))) = UCase(Trim(PulisciCampo(ImpCassaEdile.Tables(0).Rows(0).Item("ce_data_sospensione")))) Then
+                        If UCase(Trim(PulisciCampo(filtro.Tables(0).Rows(i).Item("imc_datasospensione_ce")))) = UCase(Trim(PulisciCampo(ImpCassaEdile.Tables(0).Rows(0).Item("ce_data_sospensione")))) Then
                             Sql = Sql & "imc_flg_datasospensione_ce='N', "
                         Else
                             flgcalcola = True
@@ -270,7 +273,7 @@ Partial Public Class Form1
                         End If
 
                         'flg_dataripresa_ce
-                        If UCase(PulisciCampo(filtro.Tables(0).Rows(i).Item("imc_dataripresa_ce"))) = UCase(Trim(PulisciCampo(ImpCassaEdile.Tables(0).Rows(0).Item("ce_data_ripresa")))) Then
+                        If UCase(Trim(PulisciCampo(filtro.Tables(0).Rows(i).Item("imc_dataripresa_ce")))) = UCase(Trim(PulisciCampo(ImpCassaEdile.Tables(0).Rows(0).Item("ce_data_ripresa")))) Then
                             Sql = Sql & "imc_flg_dataripresa_ce='N', "
                         Else
                             flgcalcola = True
@@ -278,7 +281,7 @@ Partial Public Class Form1
                         End If
 
                         'flg_datacessazione_ce
-                        If UCase(PulisciCampo(filtro.Tables(0).Rows(i).Item("imc_datacessazione_ce"))) = UCase(Trim(PulisciCampo(ImpCassaEdile.Tables(0).Rows(0).Item("ce_data_cessazione")))) Then
+                        If UCase(Trim(PulisciCampo(filtro.Tables(0).Rows(i).Item("imc_datacessazione_ce")))) = UCase(Trim(PulisciCampo(ImpCassaEdile.Tables(0).Rows(0).Item("ce_data_cessazione")))) Then
                             Sql = Sql & "imc_flg_datacessazione_ce='N', "
                         Else
                             flgcalcola = True
@@ -286,7 +289,7 @@ Partial Public Class Form1
                         End If
 
                         'flg_imc_consulente
-                        If UCase(PulisciCampo(filtro.Tables(0).Rows(i).Item("imc_consulente"))) = UCase(Trim(PulisciCampo(ImpCassaEdile.Tables(0).Rows(0).Item("ce_consulente")))) Then
+                        If UCase(Trim(PulisciCampo(filtro.Tables(0).Rows(i).Item("imc_consulente")))) = UCase(Trim(PulisciCampo(ImpCassaEdile.Tables(0).Rows(0).Item("ce_consulente")))) Then
                             Sql = Sql & "imc_flg_consulente='N', "
                         Else
                             flgcalcola = True
@@ -294,7 +297,7 @@ Partial Public Class Form1
                         End If
 
                         'imc_rappr_legale
-                        If UCase(PulisciCampo(filtro.Tables(0).Rows(i).Item("imc_rappr_legale"))) = UCase(Trim(PulisciCampo(ImpCassaEdile.Tables(0).Rows(0).Item("Legale_Rappresentante")))) Then
+                        If UCase(Trim(PulisciCampo(filtro.Tables(0).Rows(i).Item("imc_rappr_legale")))) = UCase(Trim(PulisciCampo(ImpCassaEdile.Tables(0).Rows(0).Item("Legale_Rappresentante")))) Then
                             Sql = Sql & "imc_flg_rappr_legale='N', "
                         Else
                             flgcalcola = True
@@ -302,7 +305,7 @@ Partial Public Class Form1
                         End If
 
                         'flg_imc_ultima_denunciainviata
-                        If UCase(PulisciCampo(filtro.Tables(0).Rows(i).Item("imc_ultima_denunciainviata"))) = UCase(Trim(PulisciCampo(ImpCassaEdile.Tables(0).Rows(0).Item("ce_data_ultima_denuncia")))) Then
+                        If UCase(Trim(PulisciCampo(filtro.Tables(0).Rows(i).Item("imc_ultima_denunciainviata")))) = UCase(Trim(PulisciCampo(ImpCassaEdile.Tables(0).Rows(0).Item("ce_data_ultima_denuncia")))) Then
                             Sql = Sql & "imc_flg_ultima_denunciainviata='N', "
                         Else
                             flgcalcola = True
@@ -310,7 +313,7 @@ Partial Public Class Form1
                         End If
 
                         'flg_imc_operai
-                        If UCase(PulisciCampo(filtro.Tables(0).Rows(i).Item("imc_operai"))) = UCase(Trim(PulisciCampo(ImpCassaEdile.Tables(0).Rows(0).Item("ce_num_operai")))) Then
+                        If UCase(Trim(PulisciCampo(filtro.Tables(0).Rows(i).Item("imc_operai")))) = UCase(Trim(PulisciCampo(ImpCassaEdile.Tables(0).Rows(0).Item("ce_num_operai")))) Then
                             Sql = Sql & "imc_flg_operai='N', "
                         Else
                             flgcalcola = True
@@ -318,7 +321,7 @@ Partial Public Class Form1
                         End If
 
                         'imc_flg_naturagiuridica
-                        If UCase(PulisciCampo(filtro.Tables(0).Rows(i).Item("imc_naturagiuridica"))) = UCase(Trim(PulisciCampo(ImpCassaEdile.Tables(0).Rows(0).Item("fgi_descrizione")))) Then
+                        If UCase(Trim(PulisciCampo(filtro.Tables(0).Rows(i).Item("imc_naturagiuridica")))) = UCase(Trim(PulisciCampo(ImpCassaEdile.Tables(0).Rows(0).Item("fgi_descrizione")))) Then
                             Sql = Sql & "imc_flg_naturagiuridica='N', "
                         Else
                             flgcalcola = True
@@ -353,12 +356,16 @@ Partial Public Class Form1
 
                 End Try
             Else
+                Dim dbtransaction As OracleClient.OracleTransaction = Nothing
                 Try
                     If filtro.Tables(0).Rows(i).Item("imc_attivitaistat") Is DBNull.Value Then
                         CalcolaAnagraficaImprese(dbconnection, PulisciCampo(filtro.Tables(0).Rows(i).Item("IMC_NATURAGIURIDICA")), "")
                     Else
                         CalcolaAnagraficaImprese(dbconnection, PulisciCampo(filtro.Tables(0).Rows(i).Item("IMC_NATURAGIURIDICA")), PulisciCampo(filtro.Tables(0).Rows(i).Item("imc_attivitaistat")))
                     End If
+                    'i dati della nuova impresa si registrano tutti o nessuno
+                    dbtransaction = dbconnection.BeginTransaction()
+                    dbcommand33.Transaction = dbtransaction
 
                     Sql = "Insert into Anagrafica_Imprese ("
                     Sql = Sql & "ani_id,"
@@ -649,10 +656,13 @@ Partial Public Class Form1
                         dbcommand33.CommandText = "Insert into a_imprese_persone Values(" & Me.AI_ANI_ID & "," & dsPersone.Tables(0).Rows(0).Item("Per_ID") & ",1)"
                         dbcommand33.ExecuteNonQuery()
                     End If
-
+                    dbtransaction.Commit()
+                    dbcommand33.Transaction = Nothing
 
                 Catch Ex As Exception
                     MsgBox(" Insert :  " & Ex.Message)
+                    If Not dbtransaction Is Nothing Then dbtransaction.Rollback()
+                    dbcommand33.Transaction = Nothing
                     Sql = "update ce_import_filtro set "
                     Sql = Sql & "imc_impresa_accettata='E'"
                     Sql = Sql & " where "
@@ -824,6 +834,8 @@ Partial Public Class Form1
         dbadapter.Fill(dsFgi)
         If dsFgi.Tables(0).Rows.Count > 0 Then
             IMC_NATURAGIURIDICA_ID = dsFgi.Tables(0).Rows(0).Item(0)
+        Else
+            IMC_NATURAGIURIDICA_ID = ""
         End If
 
         'ATTIVITA ISTAT
@@ -860,6 +872,7 @@ Partial Public Class Form1
             'Appendiamo al file log.txt
             ApriLog(Me.CartellaLocaleXML_CSV & "log.txt", Format(Now, "Long date") & " " & Format(Now, "Long time") & " - inizio copia : ")
             'spostiamo i file nella nuova cartella
+            If System.IO.File.Exists(Me.CartellaLocaleXML_CSV & "Cassaedile.xml") Then System.IO.File.Delete(Me.CartellaLocaleXML_CSV & "Cassaedile.xml")
             System.IO.File.Move(Me.CartellaDestinazione & "Cassaedile.xml", Me.CartellaLocaleXML_CSV & "Cassaedile.xml")
             'Appendiamo al file log.txt
             ApriLog(Me.CartellaLocaleXML_CSV & "log.txt", Format(Now, "Long date") & " " & Format(Now, "Long time") & " - fine copia : ")
@@ -869,17 +882,20 @@ Partial Public Class Form1
 
         If System.IO.File.Exists(Me.CartellaDestinazione & "CassaedileSchema.xml") = True Then
             'spostiamo i file nella nuova cartella
+            If System.IO.File.Exists(Me.CartellaLocaleXML_CSV & "CassaedileSchema.xml") Then System.IO.File.Delete(Me.CartellaLocaleXML_CSV & "CassaedileSchema.xml")
             System.IO.File.Move(Me.CartellaDestinazione & "CassaedileSchema.xml", Me.CartellaLocaleXML_CSV & "CassaedileSchema.xml")
         End If
 
         If System.IO.File.Exists(Me.CartellaDestinazione & "CassaEdile.csv") = True Then
             'spostiamo i file nella nuova cartella
+            If System.IO.File.Exists(Me.CartellaLocaleXML_CSV & "CassaEdile.csv") Then System.IO.File.Delete(Me.CartellaLocaleXML_CSV & "CassaEdile.csv")
             System.IO.File.Move(Me.CartellaDestinazione & "CassaEdile.csv", Me.CartellaLocaleXML_CSV & "CassaEdile.csv")
         End If
 
         If System.IO.File.Exists(Me.CartellaDestinazione & "log.txt") = True Then
-            'spostiamo i file nella nuova cartella 
-            System.IO.File.Move(Me.CartellaDestinazione & "log.txt", Me.CartellaLocaleXML_CSV & "log.txt")
+            'accodiamo il log della cartella di origine a quello locale
+            System.IO.File.AppendAllText(Me.CartellaLocaleXML_CSV & "log.txt", System.IO.File.ReadAllText(Me.CartellaDestinazione & "log.txt", System.Text.Encoding.GetEncoding("iso-8859-1")), System.Text.Encoding.GetEncoding("iso-8859-1"))
+            System.IO.File.Delete(Me.CartellaDestinazione & "log.txt")
         End If
 
         MsgBox("partito")

@@ -23,6 +23,27 @@ Namespace System.Data.OracleClient
         Public Sub Close()
             Connessione.Close()
         End Sub
+
+        Public Function BeginTransaction() As OracleTransaction
+            Return New OracleTransaction(Connessione.BeginTransaction())
+        End Function
+    End Class
+
+    ' Npgsql runs every command of the connection inside its open transaction.
+    Public Class OracleTransaction
+        Private ReadOnly Transazione As NpgsqlTransaction
+
+        Friend Sub New(ByVal transaction As NpgsqlTransaction)
+            Transazione = transaction
+        End Sub
+
+        Public Sub Commit()
+            Transazione.Commit()
+        End Sub
+
+        Public Sub Rollback()
+            Transazione.Rollback()
+        End Sub
     End Class
 
     Public Class OracleParameterCollection
@@ -37,6 +58,7 @@ Namespace System.Data.OracleClient
     Public Class OracleCommand
         Public Property CommandType As CommandType = CommandType.Text
         Public Property Connection As OracleConnection
+        Public Property Transaction As OracleTransaction
         Public Property CommandText As String
         Public ReadOnly Property Parameters As New OracleParameterCollection
 

@@ -93,8 +93,12 @@ Public Class Form1Test
         File.Copy("Cassaedile.xml", Sorgente & "Cassaedile.xml")
         File.Copy("CassaedileSchema.xml", Sorgente & "CassaedileSchema.xml")
         File.WriteAllText(Sorgente & "CassaEdile.csv", "1001;EDILIZIA ROSSI S.R.L.")
+        File.WriteAllText(Sorgente & "log.txt", "log della cartella di origine")
+        File.WriteAllText(Locale & "Cassaedile.xml", "importazione precedente")
         Assert.Equal(1, Premi(Form.Button3))
         Assert.Empty(Directory.GetFiles(Sorgente))
+        Assert.Equal(File.ReadAllText("Cassaedile.xml"), File.ReadAllText(Locale & "Cassaedile.xml"))
+        Assert.Contains("log della cartella di origine", Log())
         Assert.True(File.Exists(Locale & "Cassaedile.xml") AndAlso File.Exists(Locale & "CassaedileSchema.xml") AndAlso File.Exists(Locale & "CassaEdile.csv"))
         Assert.Contains(" - inizio copia : ", Log())
         Assert.Contains(" - fine copia : ", Log())
@@ -142,6 +146,12 @@ Public Class Form1Test
         Valori("update ce_import_filtro set imc_operai=:p0 where imc_codiceditta=:p1", "molti", "1002")
         Assert.Equal(1, Premi(Form.Button1))
         Assert.Equal({"A", "E"}, Valori("select imc_impresa_accettata from ce_import_filtro order by imc_codiceditta"))
+        Assert.Equal({"EDILIZIA ROSSI S.R.L."}, Valori("select ani_ragione_sociale from anagrafica_imprese"))
+
+        ' Corrected, with a legal form missing from forma_giuridica_impresa: registered once, with no legal form.
+        Valori("update ce_import_filtro set imc_operai=:p0, imc_naturagiuridica=:p1 where imc_codiceditta=:p2", "2", "COOPERATIVA", "1002")
+        Premi(Form.Button1)
+        Assert.Equal({"1", ""}, Valori("select coalesce(ani_fgi_id::text, '') from anagrafica_imprese order by ani_ragione_sociale desc"))
     End Sub
 
     <Fact>
