@@ -4,7 +4,7 @@ Imports System.Configuration
 Partial Public Class Form1
     Inherits System.Windows.Forms.Form
     Public objwrite As StreamWriter
-    Public CartellaDestinazione As String
+    Public CartellaSorgenteXML_CSV As String
     Public CartellaLocaleXML_CSV As String
 
     Public strConn As String
@@ -863,39 +863,39 @@ Partial Public Class Form1
         Ora = Trim(Now.Hour & ":" & Mid("00", 1, 2 - Len(Minuti)) & Minuti)
         Dim Appoggio As String = ORAPARTENZA
         'Lettura delle cartelle di origine e di destinazione
-        CartellaDestinazione = System.Configuration.ConfigurationSettings.AppSettings("CartellaSorgenteXML_CSV")
+        CartellaSorgenteXML_CSV = System.Configuration.ConfigurationSettings.AppSettings("CartellaSorgenteXML_CSV")
         CartellaLocaleXML_CSV = System.Configuration.ConfigurationSettings.AppSettings("CartellaLocaleXML_CSV")
         ORAPARTENZA = System.Configuration.ConfigurationSettings.AppSettings("ORAPARTENZA")
         strConn = System.Configuration.ConfigurationSettings.AppSettings("dbConn.ConnectionString")
 
-        If System.IO.File.Exists(CartellaDestinazione & "Cassaedile.xml") = True Then
+        If System.IO.File.Exists(CartellaSorgenteXML_CSV & "Cassaedile.xml") = True Then
             'Appendiamo al file log.txt
             ApriLog(Me.CartellaLocaleXML_CSV & "log.txt", Format(Now, "Long date") & " " & Format(Now, "Long time") & " - inizio copia : ")
             'spostiamo i file nella nuova cartella
             If System.IO.File.Exists(Me.CartellaLocaleXML_CSV & "Cassaedile.xml") Then System.IO.File.Delete(Me.CartellaLocaleXML_CSV & "Cassaedile.xml")
-            System.IO.File.Move(Me.CartellaDestinazione & "Cassaedile.xml", Me.CartellaLocaleXML_CSV & "Cassaedile.xml")
+            System.IO.File.Move(Me.CartellaSorgenteXML_CSV & "Cassaedile.xml", Me.CartellaLocaleXML_CSV & "Cassaedile.xml")
             'Appendiamo al file log.txt
             ApriLog(Me.CartellaLocaleXML_CSV & "log.txt", Format(Now, "Long date") & " " & Format(Now, "Long time") & " - fine copia : ")
         Else
-            ApriLog(Me.CartellaLocaleXML_CSV & "log.txt", Format(Now, "Long date") & " " & Format(Now, "Long time") & " - Fil non trovato : " & Me.CartellaDestinazione & "Cassaedile.xml")
+            ApriLog(Me.CartellaLocaleXML_CSV & "log.txt", Format(Now, "Long date") & " " & Format(Now, "Long time") & " - Fil non trovato : " & Me.CartellaSorgenteXML_CSV & "Cassaedile.xml")
         End If
 
-        If System.IO.File.Exists(Me.CartellaDestinazione & "CassaedileSchema.xml") = True Then
+        If System.IO.File.Exists(Me.CartellaSorgenteXML_CSV & "CassaedileSchema.xml") = True Then
             'spostiamo i file nella nuova cartella
             If System.IO.File.Exists(Me.CartellaLocaleXML_CSV & "CassaedileSchema.xml") Then System.IO.File.Delete(Me.CartellaLocaleXML_CSV & "CassaedileSchema.xml")
-            System.IO.File.Move(Me.CartellaDestinazione & "CassaedileSchema.xml", Me.CartellaLocaleXML_CSV & "CassaedileSchema.xml")
+            System.IO.File.Move(Me.CartellaSorgenteXML_CSV & "CassaedileSchema.xml", Me.CartellaLocaleXML_CSV & "CassaedileSchema.xml")
         End If
 
-        If System.IO.File.Exists(Me.CartellaDestinazione & "CassaEdile.csv") = True Then
+        If System.IO.File.Exists(Me.CartellaSorgenteXML_CSV & "CassaEdile.csv") = True Then
             'spostiamo i file nella nuova cartella
             If System.IO.File.Exists(Me.CartellaLocaleXML_CSV & "CassaEdile.csv") Then System.IO.File.Delete(Me.CartellaLocaleXML_CSV & "CassaEdile.csv")
-            System.IO.File.Move(Me.CartellaDestinazione & "CassaEdile.csv", Me.CartellaLocaleXML_CSV & "CassaEdile.csv")
+            System.IO.File.Move(Me.CartellaSorgenteXML_CSV & "CassaEdile.csv", Me.CartellaLocaleXML_CSV & "CassaEdile.csv")
         End If
 
-        If System.IO.File.Exists(Me.CartellaDestinazione & "log.txt") = True Then
+        If System.IO.File.Exists(Me.CartellaSorgenteXML_CSV & "log.txt") = True Then
             'accodiamo il log della cartella di origine a quello locale
-            System.IO.File.AppendAllText(Me.CartellaLocaleXML_CSV & "log.txt", System.IO.File.ReadAllText(Me.CartellaDestinazione & "log.txt", System.Text.Encoding.GetEncoding("iso-8859-1")), System.Text.Encoding.GetEncoding("iso-8859-1"))
-            System.IO.File.Delete(Me.CartellaDestinazione & "log.txt")
+            System.IO.File.AppendAllText(Me.CartellaLocaleXML_CSV & "log.txt", System.IO.File.ReadAllText(Me.CartellaSorgenteXML_CSV & "log.txt", System.Text.Encoding.GetEncoding("iso-8859-1")), System.Text.Encoding.GetEncoding("iso-8859-1"))
+            System.IO.File.Delete(Me.CartellaSorgenteXML_CSV & "log.txt")
         End If
 
         MsgBox("partito")
