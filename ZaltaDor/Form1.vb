@@ -70,7 +70,7 @@ Partial Public Class Form1
         End Try
         'Verifica esistenza Azienda in Anagrafica EDIL1
         Dim i As Integer = 0
-        For i = 0 To filtro.Tables(0).Rows.Count - 1 Step +1
+        For i = 0 To filtro.Tables(0).Rows.Count - 1
             TextBox1.Text = i
             ds.Clear()
             dbcommand31.CommandType = CommandType.Text
